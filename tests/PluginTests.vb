@@ -134,13 +134,13 @@ Public Class PluginTests
 
     <Fact>
     Sub DebugPrintsArgumentsAndJsonButNoPassword()
-        Dim result = Run("hostname=appliance", "username=admin", "password=Pa55-word", "debug", "testfile=" & Save(State().ToString()))
+        Dim result = Check(State(), "debug")
         Assert.Equal(0, result.Code)
         Assert.Contains("=== BEGIN COMMANDLINE ARGS ===", result.Output)
         Assert.Contains("password    = ***", result.Output)
         Assert.Contains("=== BEGIN JSON OUTPUT ===", result.Output)
         Assert.Contains("""server_name"": ""storage01""", result.Output)
-        Assert.DoesNotContain("Pa55-word", result.Output)
+        Assert.DoesNotContain("secret", result.Output)
     End Sub
 
     <Fact>

@@ -284,6 +284,7 @@ Module check_jovianDSS
             ' Build Plugin output
             If systemInfo.BootMedium <> "healthy" Then
                 systemIsHealthy = False
+                ReturnCode = CRITICAL
                 plugindata.Append($"<<System>> {systemInfo.Systemname}, Version: {systemInfo.Version} - S/N: {systemInfo.SN}, BootMedium: [**{systemInfo.BootMedium}**]" & vbCrLf)
             Else
                 plugindata.Append($"<<System>> {systemInfo.Systemname}, Version: {systemInfo.Version}, S/N: {systemInfo.SN}, BootMedium: [{systemInfo.BootMedium}]" & vbCrLf)
@@ -303,6 +304,7 @@ Module check_jovianDSS
                         End If
                         If n.Status <> "online" Then
                             clusterIsHealthy = False
+                            ReturnCode = CRITICAL
                             Return $"Node: {n.Hostname} [**{n.Status}**]"
                         Else
                             Return $"Node: {n.Hostname} [{n.Status}]"
@@ -315,6 +317,7 @@ Module check_jovianDSS
                     Function(n)
                         If n.Status <> "started" Then
                             clusterIsHealthy = False
+                            ReturnCode = CRITICAL
                             Return $" >> Resource: {n.Name}, Owner: [{If(StrComp(n.NodeId, localNode, CompareMethod.Binary) = 0, "local", "remote")}] - Status: [**{n.Status}**]"
                         Else
                             Return $" >> Resource: {n.Name}, Owner: [{If(StrComp(n.NodeId, localNode, CompareMethod.Binary) = 0, "local", "remote")}] - Status: [{n.Status}]"
@@ -337,6 +340,7 @@ Module check_jovianDSS
                     diskCount += 1
                     If Not physicalDisk.SmartTestPassed Then
                         diskIsHealthy = False
+                        ReturnCode = CRITICAL
                         smartFailCount += 1
                     Else
                         smartOkCount += 1
@@ -476,7 +480,7 @@ Module check_jovianDSS
                         Dim normalizedKey As String = endpoint.TrimStart("/"c)
                         combinedJson.Add(normalizedKey, Newtonsoft.Json.Linq.JToken.Parse(jsonResponse))
                     Else
-                        combinedJson.Add(endpoint.TrimStart("/"c), JValue.CreateString($"Error: {responseBody.StatusCode}"))
+                        combinedJson.Add(endpoint.TrimStart("/"c), New JObject From {{"error", New JObject From {{"class", CInt(responseBody.StatusCode)}, {"message", $"Error: {responseBody.StatusCode}"}, {"url", baseUrl & endpoint}}}})
                     End If
                 Next
             End Using

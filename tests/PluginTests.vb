@@ -68,15 +68,22 @@ Public Class PluginTests
         Assert.Contains("<<Pool>> pool-1 [**DEGRADED**]", poolFault.Output)
         Assert.Contains("Pools: [fault] - vDevs: [healthy]", poolFault.Output)
 
-        ' Boot medium, a disk in the vDev and SMART of a local disk; the remote disk's SMART is not counted.
+        ' A boot medium fault alone is critical.
         appliance = State()
         appliance("system/boot-medium")("data")("state") = "degraded"
+        Dim bootFault = Check(appliance)
+        Assert.Equal(2, bootFault.Code)
+        Assert.Contains("System: [fault] - Disks: [healthy]", bootFault.Output)
+        Assert.Contains("BootMedium: [**degraded**]", bootFault.Output)
+
+        ' So is a failed SMART test of a local disk; the remote disk's SMART is not counted. A disk in the vDev is marked.
+        appliance = State()
         appliance("pools")("data")(0)("vdevs")(0)("disks")(1)("health") = "FAULTED"
         appliance("disks/smart")("data")(0)("smart_test_passed") = False
         appliance("disks/smart")("data")(2)("smart_test_passed") = False
         Dim marked = Check(appliance)
-        Assert.Contains("System: [fault] - Disks: [fault]", marked.Output)
-        Assert.Contains("BootMedium: [**degraded**]", marked.Output)
+        Assert.Equal(2, marked.Code)
+        Assert.Contains("System: [healthy] - Disks: [fault]", marked.Output)
         Assert.Contains("<<Phy. Disks>> Total: 2 - SMART OK: 1 - Fail: 1", marked.Output)
         Assert.Contains("Phy. Disks: 2 (OK: 1 - **Fail: 1**)", marked.Output)
     End Sub
@@ -97,12 +104,14 @@ Public Class PluginTests
 
         appliance("cluster/nodes")("data")(1)("status") = "offline"
         Dim nodeDown = Check(appliance, "clusternode")
+        Assert.Equal(2, nodeDown.Code)
         Assert.Contains("Cluster: [fault]", nodeDown.Output)
         Assert.Contains("Node: storage02 [**offline**]", nodeDown.Output)
 
         appliance = State()
         appliance("cluster/resources")("data")(0)("status") = "stopped"
         Dim stopped = Check(appliance, "clusternode")
+        Assert.Equal(2, stopped.Code)
         Assert.Contains("Cluster: [fault]", stopped.Output)
         Assert.Contains("Status: [**stopped**]", stopped.Output)
     End Sub

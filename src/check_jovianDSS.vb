@@ -165,7 +165,6 @@ Module check_jovianDSS
             If apiData("disks/smart")("error").HasValues Then
                 ExitToNagios(UNKNOWN, $"API error response! Class: {apiData("disks/smart")("error").Value(Of String)("class")} - Message: {apiData("disks/smart")("error").Value(Of String)("message")} - URL: {apiData("disks/smart")("error").Value(Of String)("url")}")
             End If
-            o = apiData("disks/smart")("data")
 
             ' smart-testergebnisse aller disks zwischenspeichern
             For Each smartData As JObject In apiData("disks/smart")("data")
@@ -175,7 +174,6 @@ Module check_jovianDSS
             If apiData("disks")("error").HasValues Then
                 ExitToNagios(UNKNOWN, $"API error response! Class: {apiData("disks")("error").Value(Of String)("class")} - Message: {apiData("disks")("error").Value(Of String)("message")} - URL: {apiData("disks")("error").Value(Of String)("url")}")
             End If
-            o = apiData("disks")("data")
 
             For Each diskData As JObject In apiData("disks")("data")
                 Dim diskInfo = New Disk With {
@@ -239,7 +237,6 @@ Module check_jovianDSS
                 If apiData("cluster/nodes")("error").HasValues Then
                     ExitToNagios(UNKNOWN, $"API error response! Class: {apiData("cluster/nodes")("error").Value(Of String)("class")} - Message: {apiData("cluster/nodes")("error").Value(Of String)("message")} - URL: {apiData("cluster/nodes")("error").Value(Of String)("url")}")
                 End If
-                o = apiData("cluster/nodes")("data")
 
                 For Each nodeData As JObject In apiData("cluster/nodes")("data")
                     Dim node As New ClusterNode With {
@@ -256,7 +253,6 @@ Module check_jovianDSS
                 If apiData("cluster/resources")("error").HasValues Then
                     ExitToNagios(UNKNOWN, $"API error response! Class: {apiData("cluster/resources")("error").Value(Of String)("class")} - Message: {apiData("cluster/resources")("error").Value(Of String)("message")} - URL: {apiData("cluster/resources")("error").Value(Of String)("url")}")
                 End If
-                o = apiData("cluster/resources")("data")
 
                 For Each resourceData As JObject In apiData("cluster/resources")("data")
                     Dim resource As New ClusterResource With {
@@ -293,7 +289,6 @@ Module check_jovianDSS
             If cliClusterNode Then
 
                 Dim localNode = ""
-                Dim clusterPlugindata = New Text.StringBuilder()
 
                 plugindata.Append("<<Cluster>> ")
 
@@ -333,8 +328,6 @@ Module check_jovianDSS
 
             For Each keyValue In disks
                 Dim physicalDisk = keyValue.Value
-
-                Dim diskPlugindata = New Text.StringBuilder()
 
                 If physicalDisk.Origin.Equals("local", StringComparison.OrdinalIgnoreCase) Then
                     diskCount += 1

@@ -208,7 +208,7 @@ Module check_jovianDSS
                     .AvailableSize = poolData.Value(Of Long)("available")
                 }
                 poolInfo.UsedSize = poolInfo.TotalSize - poolInfo.AvailableSize
-                poolInfo.UsedPercent = If(poolInfo.TotalSize > 0, CDbl(poolInfo.UsedSize) / CDbl(poolInfo.TotalSize), 0)
+                poolInfo.UsedPercent = If(poolInfo.TotalSize > 0, poolInfo.UsedSize / poolInfo.TotalSize, 0)
                 pools.Add(poolInfo)
 
                 For Each vDevData As JToken In poolData("vdevs")
@@ -450,7 +450,7 @@ Module check_jovianDSS
             "/cluster/nodes"
         }
 
-        Dim combinedJson As New Newtonsoft.Json.Linq.JObject()
+        Dim combinedJson As New JObject()
 
         Dim handler As New HttpClientHandler With {
             .ServerCertificateCustomValidationCallback = Function(message, cert, chain, errors) True
@@ -471,7 +471,7 @@ Module check_jovianDSS
 
                         ' remove leading slash to use it as property name inside the json
                         Dim normalizedKey As String = endpoint.TrimStart("/"c)
-                        combinedJson.Add(normalizedKey, Newtonsoft.Json.Linq.JToken.Parse(jsonResponse))
+                        combinedJson.Add(normalizedKey, JToken.Parse(jsonResponse))
                     Else
                         combinedJson.Add(endpoint.TrimStart("/"c), New JObject From {{"error", New JObject From {{"class", CInt(responseBody.StatusCode)}, {"message", $"Error: {responseBody.StatusCode}"}, {"url", baseUrl & endpoint}}}})
                     End If
@@ -533,7 +533,7 @@ Module check_jovianDSS
         Console.WriteLine("     version     - Show Plugin version")
         Console.WriteLine("     help        - Show this text")
         Console.WriteLine("     debug       - Print details. NOT for use in production")
-        Environment.Exit(0)
+        Environment.Exit(OK)
         End
     End Sub
 
@@ -542,7 +542,7 @@ Module check_jovianDSS
         Console.WriteLine("check_jovian hostname=<hostname> username=<username> password=<password>" & vbNewLine)
         Console.WriteLine("Copyright (C) 2026-" + Date.Now.Year.ToString() + " " + AUTHOR)
         Console.WriteLine("Report Bugs to: " + EMAIL)
-        Environment.Exit(0)
+        Environment.Exit(OK)
         End
     End Sub
 
@@ -551,7 +551,7 @@ Module check_jovianDSS
         Console.WriteLine("check_jovian - " + VERSION)
         Console.WriteLine("Copyright (C) 2026-" + Date.Now.Year.ToString() + " " + AUTHOR)
         Console.WriteLine("Report Bugs to: " + EMAIL)
-        Environment.Exit(0)
+        Environment.Exit(OK)
         End
     End Sub
 

@@ -309,13 +309,13 @@ Module check_jovianDSS
                 plugindata.Append(String.Join(" - ", clusterNodes) & vbCrLf)
 
                 Dim clusterResources = res.Select(
-                    Function(n)
-                        If n.Status <> "started" Then
+                    Function(resource)
+                        If resource.Status <> "started" Then
                             clusterIsHealthy = False
                             ReturnCode = CRITICAL
-                            Return $" >> Resource: {n.Name}, Owner: [{If(StrComp(n.NodeId, localNode, CompareMethod.Binary) = 0, "local", "remote")}] - Status: [**{n.Status}**]"
+                            Return $" >> Resource: {resource.Name}, Owner: [{If(StrComp(resource.NodeId, localNode, CompareMethod.Binary) = 0, "local", "remote")}] - Status: [**{resource.Status}**]"
                         Else
-                            Return $" >> Resource: {n.Name}, Owner: [{If(StrComp(n.NodeId, localNode, CompareMethod.Binary) = 0, "local", "remote")}] - Status: [{n.Status}]"
+                            Return $" >> Resource: {resource.Name}, Owner: [{If(StrComp(resource.NodeId, localNode, CompareMethod.Binary) = 0, "local", "remote")}] - Status: [{resource.Status}]"
                         End If
                     End Function)
 
